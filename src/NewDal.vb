@@ -604,7 +604,7 @@ Public Class NewDal
             cmdDAL.Parameters.Clear()
             Dim i As Integer
             For i = 0 To nameOfInputParameters.Length - 1
-                cmdDAL.Parameters.Add(nameOfInputParameters(i), valueOfInputParameters(i))
+                cmdDAL.Parameters.AddWithValue(nameOfInputParameters(i), valueOfInputParameters(i))
             Next
 
             AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
@@ -629,7 +629,7 @@ Public Class NewDal
             cmdDAL.Parameters.Clear()
             Dim i As Integer
             For i = 0 To nameOfInputParameters.Length - 1
-                cmdDAL.Parameters.Add(nameOfInputParameters(i), valueOfInputParameters(i))
+                cmdDAL.Parameters.AddWithValue(nameOfInputParameters(i), valueOfInputParameters(i))
             Next
             cmdDAL.Parameters.Add(nameOfOutputParameter, SqlDbType.Int).Direction = ParameterDirection.Output
             cmdDAL.ExecuteNonQuery()
@@ -652,7 +652,7 @@ Public Class NewDal
             cmdDAL.Parameters.Clear()
             Dim i As Integer
             For i = 0 To nameOfInputParameters.Length - 1
-                cmdDAL.Parameters.Add(nameOfInputParameters(i), valueOfInputParameters(i))
+                cmdDAL.Parameters.AddWithValue(nameOfInputParameters(i), valueOfInputParameters(i))
             Next
             Return cmdDAL.ExecuteNonQuery()
 
@@ -673,7 +673,7 @@ Public Class NewDal
             cmdDAL.Parameters.Clear()
             Dim i As Integer
             For i = 0 To nameOfInputParameters.Length - 1
-                cmdDAL.Parameters.Add(nameOfInputParameters(i), valueOfInputParameters(i))
+                cmdDAL.Parameters.AddWithValue(nameOfInputParameters(i), valueOfInputParameters(i))
             Next
             Return cmdDAL.ExecuteScalar()
         Catch ex As Exception

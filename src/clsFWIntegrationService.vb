@@ -769,19 +769,19 @@ Public Class clsFWIntegrationService
     Private Function CreateFWInboundRequest(ByVal pXML As String, ByVal bIsAsynchronousReqFW As Boolean, ByVal bIsAsynchronousReqForResFW As Boolean) As Integer
         Try
             Dim objDAL As New NewDal()
-            If Not bIsAsynchronousReqFW And Not bIsAsynchronousReqForRespFW Then
+            If Not bIsAsynchronousReqFW And Not bIsAsynchronousReqForResFW Then
                 ' Save XML in First Fundware Table : which is tbl_xml_data_staging
                 ' save data
                 iRequestId = Convert.ToString(objDAL.ExecuteScalarSP("UspCreateRequest",
                                        New String() {"@Integration_Type", "@Interface_Name", "@Request_Status", "@Request_PickTime", "@Request_CreatedFrom", "@Request_CreatedBy", "@Request_XML_Type", "@Request_XML"},
                                        New Object() {5, strModuleId, 2, DateTime.Now.ToString("yyyy-MMM-dd"), strMachineRef, strHostUserId, 0, pXML}))
 
-            ElseIf bIsAsynchronousReqFW And Not bIsAsynchronousReqForRespFW Then
+            ElseIf bIsAsynchronousReqFW And Not bIsAsynchronousReqForResFW Then
                 iRequestId = Convert.ToString(objDAL.ExecuteScalarSP("UspCreateRequest",
                                                       New String() {"@Integration_Type", "@Interface_Name", "@Request_Status", "@Request_PickTime", "@Request_CreatedFrom", "@Request_CreatedBy", "@Request_XML_Type", "@Request_XML"},
                                                       New Object() {5, strModuleId, 0, DateTime.Now.ToString(), strMachineRef, strHostUserId, 0, pXML}))
 
-            ElseIf bIsAsynchronousReqFW And bIsAsynchronousReqForRespFW Then
+            ElseIf bIsAsynchronousReqFW And bIsAsynchronousReqForResFW Then
                 'the Asynchronous response xml is already saved and updated in tbl_xml_data here so no need to update again
             End If
             Return iRequestId
