@@ -1,0 +1,3 @@
+-- One channel for the example requests
+INSERT INTO tbl_channel (Channel_Name, Channel_UserId, Channel_Pwd) VALUES ('BRANCH', 'branchuser', 'branchpwd');
+GO
