@@ -15,24 +15,24 @@ Public Class ServiceTests
         Return Query("SELECT * FROM tbl_xml_data_staging WHERE Request_ID = " & requestId).Rows(0)
     End Function
 
-    Private Function Queue(items As String) As Integer
+    ' ProcessRequest with IsAsynchronousFWIntegration = True
+    Private Function ProcessAsynchronous(xml As String) As String
         SetSetting("IsAsynchronousFWIntegration", "True")
         Try
-            Dim reply = Process(Request("FAWBANKCR", items))
-            Assert.Equal({"S", "1010", "0"}, Status(reply))
-            Return Token(reply)
+            Return Process(xml)
         Finally
             SetSetting("IsAsynchronousFWIntegration", "False")
         End Try
     End Function
 
+    Private Function Queue(items As String) As Integer
+        Dim reply = ProcessAsynchronous(Request("FAWBANKCR", items))
+        Assert.Equal({"S", "1010", "0"}, Status(reply))
+        Return Token(reply)
+    End Function
+
     Private Function Poll(requestId As Integer) As String
-        SetSetting("IsAsynchronousFWIntegration", "True")
-        Try
-            Return Process(Request("FAWBANKCR", "<DataItem />", "<TokenNo>FAW" & requestId & "</TokenNo>"))
-        Finally
-            SetSetting("IsAsynchronousFWIntegration", "False")
-        End Try
+        Return ProcessAsynchronous(Request("FAWBANKCR", "<DataItem />", "<TokenNo>FAW" & requestId & "</TokenNo>"))
     End Function
 
     <Fact>
