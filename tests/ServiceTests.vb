@@ -1,5 +1,6 @@
 <Collection("db")>
 Public Class ServiceTests
+    Private Shared ReadOnly log As String = Path.Combine(AppContext.BaseDirectory, "ErrorLog.txt")
     Private Shared ReadOnly ServiceIds As String() = {"FAWNAVUPD", "FAWPLANHLD", "FAWPAYCONF", "FAWPLANTAX", "FWDIVPERUNIT", "FWWHTDIVSET",
                                                      "FWWHTCOUPONSET", "FAWOTHERPRDVALUE", "FAWBANKCR", "FAWVALCHEQNO", "FAWPENSIONFEES", "FAWDISTRATE"}
 
@@ -66,7 +67,6 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub DatabaseFailureAnswers1009AndWritesTheErrorLog()
-        Dim log = Path.Combine(AppContext.BaseDirectory, "ErrorLog.txt")
         Dim before = If(File.Exists(log), File.ReadAllText(log).Length, 0)
         Dim connection = ConfigurationManager.AppSettings("DbConnectionStringMain")
         SetSetting("DbConnectionStringMain", "Data Source=127.0.0.1,1;Encrypt=False;Connect Timeout=2")
@@ -120,7 +120,6 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub ErrorLogKeepsEveryEntryFromSeveralThreads()
-        Dim log = Path.Combine(AppContext.BaseDirectory, "ErrorLog.txt")
         Dim mark = Guid.NewGuid().ToString()
         Parallel.For(0, 20, Sub(i) clsWriteErrorLog.WriteLogFilethrd("Title " & mark, "stack", i, "entry " & i))
         Dim entries = File.ReadAllLines(log).Where(Function(l) l.Contains(mark)).ToArray()

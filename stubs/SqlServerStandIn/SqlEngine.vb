@@ -93,20 +93,16 @@ Public Class SqlEngine
                 cmd.Parameters.AddWithValue("@" & v.Key, If(v.Value, DBNull.Value))
             Next
             Using r = cmd.ExecuteReader()
-                ReDim res.Names(r.FieldCount - 1), res.Types(r.FieldCount - 1)
+                res.Names = Enumerable.Range(0, r.FieldCount).Select(Function(i) r.GetName(i)).ToArray()
+                res.Types = Enumerable.Repeat(CByte(&HE7), r.FieldCount).ToArray() ' NVARCHAR where no row tells the type
                 While r.Read()
                     Dim row(r.FieldCount - 1) As Object
                     For i = 0 To r.FieldCount - 1
-                        If res.Rows.Count = 0 Then res.Names(i) = r.GetName(i) : res.Types(i) = TdsType(r.GetDataTypeName(i))
+                        If res.Rows.Count = 0 Then res.Types(i) = TdsType(r.GetDataTypeName(i))
                         row(i) = ToColumnType(r.GetValue(i), res.Types(i))
                     Next
                     res.Rows.Add(row)
                 End While
-                If res.Rows.Count = 0 Then
-                    For i = 0 To r.FieldCount - 1
-                        res.Names(i) = r.GetName(i) : res.Types(i) = &HE7
-                    Next
-                End If
                 res.RecordsAffected = If(r.FieldCount > 0, res.Rows.Count, r.RecordsAffected)
             End Using
         End Using
