@@ -41,6 +41,7 @@ Public Class NewDal
             Return objComm
         Catch ex As Exception
             If openTrans AndAlso objTrans IsNot Nothing AndAlso objTrans.Connection IsNot Nothing Then objTrans.Rollback()
+            If objConn IsNot Nothing Then objConn.Close()
             Throw New ApplicationException(ex.ToString)
         End Try
     End Function
@@ -79,7 +80,7 @@ Public Class NewDal
                 End If
             End If
         Catch ex As Exception
-
+            If Not IsNothing(oCommParam) AndAlso Not IsNothing(oCommParam.Connection) Then oCommParam.Connection.Close()
             Throw New ApplicationException(ex.ToString)
         End Try
 
@@ -108,6 +109,7 @@ Public Class NewDal
         Try
             strSql = sqlInjectionQueryCheck(strSql)
             cmdDAL = CType(GetCommandObject(), SqlCommand)
+            If commandtimeout > 0 Then cmdDAL.CommandTimeout = commandtimeout
             cmdDAL.CommandText = strSql
 
             AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
@@ -128,7 +130,8 @@ Public Class NewDal
     Public Function GetTableBySqlQuery(ByVal strSql As String, ByVal strTableName As String, ByVal ocnn As SqlConnection, Optional ByVal commandtimeout As Double = 0) As DataTable
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = ocnn}
+            If commandtimeout > 0 Then cmdDAL.CommandTimeout = commandtimeout
             cmdDAL.CommandText = strSql
 
             AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
@@ -139,17 +142,17 @@ Public Class NewDal
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             ocnn.Close()
         End Try
 
     End Function
     Public Function GetTableBySqlQuery(ByVal strSql As String, ByVal trnTran As SqlTransaction) As DataTable
         Try
-            nCnn.ConnectionString = strConnString
+            If nCnn.State = ConnectionState.Closed Then nCnn.ConnectionString = strConnString
             strSql = sqlInjectionQueryCheck(strSql)
             cmdDAL = New SqlCommand(strSql)
-            cmdDAL.Connection = nCnn
+            cmdDAL.Connection = trnTran.Connection
             cmdDAL.Transaction = trnTran
             cmdDAL.CommandTimeout = 1000000
             AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
@@ -203,7 +206,7 @@ Public Class NewDal
     Public Function GetTableBySqlQuery(ByVal strSql As String, ByVal cnn As SqlConnection) As DataTable
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
             AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
@@ -214,7 +217,7 @@ Public Class NewDal
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             cnn.Close()
         End Try
     End Function
@@ -246,7 +249,7 @@ Public Class NewDal
 
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
@@ -257,7 +260,7 @@ Public Class NewDal
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
 
 
         End Try
@@ -291,7 +294,7 @@ Public Class NewDal
 
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
@@ -302,7 +305,7 @@ Public Class NewDal
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             cnn.Close()
 
         End Try
@@ -333,7 +336,7 @@ Public Class NewDal
     Public Function ExecQuiery(ByVal strSQL As String, ByVal cnn As SqlConnection) As Integer
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = cnn}
             Dim result As Integer
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -347,7 +350,7 @@ Public Class NewDal
             Throw New ApplicationException(ex.ToString)
 
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             cnn.Close()
         End Try
     End Function
@@ -367,14 +370,15 @@ Public Class NewDal
             strSQL = sqlInjectionQueryCheck(strSQL)
 
             With cmdDAL
-                .Connection = nCnn
+                .Connection = trnTran.Connection
                 .CommandTimeout = 1000000
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
                 .Transaction = trnTran
             End With
 
-            intRet = cmdDAL.ExecuteScalar()
+            Dim objRet As Object = cmdDAL.ExecuteScalar()
+            If objRet IsNot DBNull.Value Then intRet = CInt(objRet)
             Return intRet
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
@@ -394,14 +398,15 @@ Public Class NewDal
             strSQL = sqlInjectionQueryCheck(strSQL)
 
             With cmdDAL
-                .Connection = nCnn
+                .Connection = cnn
                 .CommandTimeout = 1000000
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
                 .Transaction = trnTran
             End With
 
-            intRet = cmdDAL.ExecuteScalar()
+            Dim objRet As Object = cmdDAL.ExecuteScalar()
+            If objRet IsNot DBNull.Value Then intRet = CInt(objRet)
             Return intRet
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
@@ -434,7 +439,7 @@ Public Class NewDal
     Public Function ExecScaler(ByVal strSQL As String, ByVal cnn As SqlConnection) As Integer
         Dim intRet As Integer
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = cnn}
             Dim objRet As Object
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -442,12 +447,12 @@ Public Class NewDal
                 .CommandText = strSQL
             End With
             objRet = cmdDAL.ExecuteScalar
-            intRet = CInt(objRet)
+            If objRet IsNot DBNull.Value Then intRet = CInt(objRet)
             Return intRet
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             cnn.Close()
         End Try
     End Function
@@ -463,7 +468,7 @@ Public Class NewDal
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
             End With
-            objRet = cmdDAL.ExecuteScalar()
+            objRet = Convert.ToString(cmdDAL.ExecuteScalar())
             Return objRet.Trim
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
@@ -474,19 +479,19 @@ Public Class NewDal
     Public Function ExecScalerString(ByVal strSQL As String, ByVal ocnn As SqlConnection) As String
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = ocnn}
             Dim objRet As String
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
             End With
-            objRet = cmdDAL.ExecuteScalar()
+            objRet = Convert.ToString(cmdDAL.ExecuteScalar())
             Return objRet
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             ocnn.Close()
         End Try
     End Function
@@ -513,7 +518,7 @@ Public Class NewDal
     Public Function ExecScalarDate(ByVal strSQL As String, ByVal ocnn As SqlConnection) As String
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = New SqlCommand() With {.Connection = ocnn}
             Dim objRet As Object
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -525,7 +530,7 @@ Public Class NewDal
         Catch ex As Exception
             Throw New ApplicationException(ex.ToString)
         Finally
-            DisposeCommandObject(cmdDAL)
+            cmdDAL.Dispose()
             ocnn.Close()
         End Try
 
@@ -540,8 +545,6 @@ Public Class NewDal
     Private Function sqlInjectionQueryCheck(ByVal query As String) As String
 
 
-        query = query.Replace("--", "")
-        query = query.Replace(";", "")
         Return query
     End Function
 

@@ -100,7 +100,7 @@ Public Class clsFWIntegrationService
                 strHostResponseCode = "1009"
                 strErrorDescription = "Internal Error occurred: Please Contact Administrator"
                 clsWriteErrorLog.WriteLogFilethrd("Error - GenerateXMLResponseXMLDataDetailsBlockAsynRes - " & Me.strModuleId & " : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source)
-                Return True
+                Return GenerateErrorXml(strRequestXMLForOld).InnerXml
             End Try
 
             If dsRequests.Tables.Count > 0 Then
@@ -479,7 +479,7 @@ Public Class clsFWIntegrationService
                 strHostResponseCode = "1009"
                 strErrorDescription = "Internal Error occurred: Please Contact Administrator"
                 clsWriteErrorLog.WriteLogFilethrd("Error - GenerateXMLResponseXMLDataDetailsBlockAsynRes - " & strModuleId & " : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source)
-                Return True
+                Return False
             End Try
 
             If ds.Tables.Count > 0 Then
@@ -524,9 +524,9 @@ Public Class clsFWIntegrationService
         Dim nlHostResponseCode As XmlNodeList
         Dim nlNumofBlocks As XmlNodeList
         Try
-            nlHostStatus = xmlDocResponse.GetElementsByTagName("Header/HostStatus")
-            nlHostResponseCode = xmlDocResponse.GetElementsByTagName("Header/HostResponseCode")
-            nlNumofBlocks = xmlDocResponse.GetElementsByTagName("Header/NumofBlocks")
+            nlHostStatus = xmlDocResponse.GetElementsByTagName("HostStatus")
+            nlHostResponseCode = xmlDocResponse.GetElementsByTagName("HostResponseCode")
+            nlNumofBlocks = xmlDocResponse.GetElementsByTagName("NumofBlocks")
 
             If (nlHostStatus.Count <= 0) Then
                 AddXMLNode(xmlDocResponse, parentNodeHeader, "HostStatus", strHostStatus)
@@ -562,7 +562,7 @@ Public Class clsFWIntegrationService
 
 
             If (nlHeader.Count > 0) Then
-                nlHostStatus = xmlDocResponse.GetElementsByTagName("Header/HostStatus")
+                nlHostStatus = xmlDocResponse.GetElementsByTagName("HostStatus")
                 If (nlHostStatus.Count > 0) Then
                     If UpdateXMLNodeInnerText(xmlDocResponse, "/Reply/Header/HostStatus", strHostStatus) And UpdateXMLNodeInnerText(xmlDocResponse, "/Reply/Header/HostResponseCode", strHostResponseCode) Then
                         Dim inumofBlocks As Integer = 0
@@ -612,7 +612,7 @@ Public Class clsFWIntegrationService
     End Function
 
     Private Function GetSingleNodeTextbyNodePath(ByVal xmlDoc As XmlDocument, ByVal strNodePath As String) As String
-        strNodePath = xmlDoc.FirstChild.LocalName & strNodePath
+        strNodePath = xmlDoc.DocumentElement.LocalName & strNodePath
         Dim node As XmlNode = xmlDoc.SelectSingleNode(strNodePath)
         Return node.InnerXml
     End Function

@@ -41,9 +41,24 @@ Public Class NewDalTests
             Dim cmd = dal.GetCommandObject(True)
             cmd.CommandText = "INSERT INTO tbl_channel (Channel_Name, Channel_UserId, Channel_Pwd) VALUES ('TXN', 'u', 'p')"
             cmd.ExecuteNonQuery()
+            Assert.Equal(0, dal.ExecScaler("SELECT MAX(Channel_ID) FROM tbl_channel WHERE Channel_Name = 'none'", cmd.Transaction))
+            Assert.Equal(1, dal.GetTableBySqlQuery("SELECT * FROM tbl_channel WHERE Channel_Name = 'TXN'", cmd.Transaction).Rows.Count)
+            Assert.Equal(before + 1, dal.ExecScaler(ChannelCount, cmd.Transaction, cmd.Connection))
             dal.DisposeCommandObject(cmd, commit)
         Next
         Assert.Equal(before + 1, New NewDal().ExecScaler(ChannelCount))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionOverloadRunsOnTheCallersConnectionAndNullScalarsGiveDefaults()
+        Dim dal As New NewDal()
+        Using cnn As New SqlClient.SqlConnection(ConfigurationManager.AppSettings("DbConnectionStringMain"))
+            cnn.Open()
+            cnn.StatisticsEnabled = True
+            Assert.Equal(0, dal.ExecScaler("SELECT MAX(Channel_ID) FROM tbl_channel WHERE Channel_Name = 'none'", cnn))
+            Assert.Equal(1L, CLng(cnn.RetrieveStatistics()("UnpreparedExecs")))
+        End Using
+        Assert.Equal("", dal.ExecScalerString("SELECT MAX(Channel_Pwd) FROM tbl_channel WHERE Channel_Name = 'none'"))
     End Sub
 
     <Fact>
@@ -52,6 +67,8 @@ Public Class NewDalTests
         Assert.Equal("x'' DROP TABLE t", dal.sqlInjection("x'; DROP TABLE t--"))
         dal.ExecQuiery("INSERT INTO tbl_channel (Channel_Name, Channel_UserId, Channel_Pwd) VALUES ('" & dal.sqlInjectionCheck("O'Brien") & "', 'quoted', 'p')")
         Assert.Equal("O'Brien", dal.ExecScalerString("SELECT Channel_Name FROM tbl_channel WHERE Channel_UserId = 'quoted'"))
+        dal.ExecQuiery("INSERT INTO tbl_channel (Channel_Name, Channel_UserId, Channel_Pwd) VALUES ('a;b--c', 'marks', 'p')")
+        Assert.Equal("a;b--c", dal.ExecScalerString("SELECT Channel_Name FROM tbl_channel WHERE Channel_UserId = 'marks'"))
     End Sub
 
     <Fact>

@@ -43,6 +43,7 @@ Public Class ServiceTests
             Assert.Equal({"S", "1000", "2"}, Status(reply))
             Assert.Contains("<DataItem><Ref>" & serviceId & "-2</Ref><Status>S</Status></DataItem>", reply)
         Next
+        Assert.Equal({"S", "1000", "1"}, Status(Process("<?xml version=""1.0""?>" & Request("FAWNAVUPD", "<DataItem><Ref>declared</Ref></DataItem>"))))
     End Sub
 
     <Fact>
@@ -69,9 +70,11 @@ Public Class ServiceTests
     Public Sub DatabaseFailureAnswers1009AndWritesTheErrorLog()
         Dim before = If(File.Exists(log), File.ReadAllText(log).Length, 0)
         Dim connection = ConfigurationManager.AppSettings("DbConnectionStringMain")
+        Dim id = Queue("<DataItem><Ref>down</Ref></DataItem>")
         SetSetting("DbConnectionStringMain", "Data Source=127.0.0.1,1;Encrypt=False;Connect Timeout=2")
         Try
             Assert.Equal({"F", "1009"}, Status(Process(Request("FAWNAVUPD", "<DataItem><Ref>down</Ref></DataItem>"))).Take(2))
+            Assert.Equal({"F", "1009"}, Status(New clsFWIntegrationService().ProcessRequestsAsynchronous(id, "")).Take(2))
         Finally
             SetSetting("DbConnectionStringMain", connection)
         End Try
