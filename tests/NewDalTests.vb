@@ -1,6 +1,7 @@
 <Collection("db")>
 Public Class NewDalTests
     Private Const ChannelCount As String = "SELECT COUNT(*) FROM tbl_channel"
+    Private Const NoChannelId As String = "SELECT MAX(Channel_ID) FROM tbl_channel WHERE Channel_Name = 'none'"
 
     <Fact>
     Public Sub TextSqlReadsAndWrites()
@@ -41,7 +42,7 @@ Public Class NewDalTests
             Dim cmd = dal.GetCommandObject(True)
             cmd.CommandText = "INSERT INTO tbl_channel (Channel_Name, Channel_UserId, Channel_Pwd) VALUES ('TXN', 'u', 'p')"
             cmd.ExecuteNonQuery()
-            Assert.Equal(0, dal.ExecScaler("SELECT MAX(Channel_ID) FROM tbl_channel WHERE Channel_Name = 'none'", cmd.Transaction))
+            Assert.Equal(0, dal.ExecScaler(NoChannelId, cmd.Transaction))
             Assert.Equal(1, dal.GetTableBySqlQuery("SELECT * FROM tbl_channel WHERE Channel_Name = 'TXN'", cmd.Transaction).Rows.Count)
             Assert.Equal(before + 1, dal.ExecScaler(ChannelCount, cmd.Transaction, cmd.Connection))
             dal.DisposeCommandObject(cmd, commit)
@@ -55,7 +56,7 @@ Public Class NewDalTests
         Using cnn As New SqlClient.SqlConnection(ConfigurationManager.AppSettings("DbConnectionStringMain"))
             cnn.Open()
             cnn.StatisticsEnabled = True
-            Assert.Equal(0, dal.ExecScaler("SELECT MAX(Channel_ID) FROM tbl_channel WHERE Channel_Name = 'none'", cnn))
+            Assert.Equal(0, dal.ExecScaler(NoChannelId, cnn))
             Assert.Equal(1L, CLng(cnn.RetrieveStatistics()("UnpreparedExecs")))
         End Using
         Assert.Equal("", dal.ExecScalerString("SELECT MAX(Channel_Pwd) FROM tbl_channel WHERE Channel_Name = 'none'"))
