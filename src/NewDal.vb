@@ -108,11 +108,11 @@ Public Class NewDal
     Public Function GetTableBySqlQuery(ByVal strSql As String, ByVal strTableName As String, Optional ByVal commandtimeout As Double = 0) As DataTable
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             If commandtimeout > 0 Then cmdDAL.CommandTimeout = commandtimeout
             cmdDAL.CommandText = strSql
 
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, strTableName)
             TblDAL = DsDAL.Tables(strTableName)
@@ -134,7 +134,7 @@ Public Class NewDal
             If commandtimeout > 0 Then cmdDAL.CommandTimeout = commandtimeout
             cmdDAL.CommandText = strSql
 
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, strTableName)
             TblDAL = DsDAL.Tables(strTableName)
@@ -155,7 +155,7 @@ Public Class NewDal
             cmdDAL.Connection = trnTran.Connection
             cmdDAL.Transaction = trnTran
             cmdDAL.CommandTimeout = 1000000
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             TblDAL = DsDAL.Tables(0)
@@ -171,7 +171,7 @@ Public Class NewDal
             strSql = sqlInjectionQueryCheck(strSql)
             objComm.Parameters.Clear()
             objComm.CommandText = strSql
-            AdpDAL = New SqlDataAdapter(CType(objComm, SqlCommand))
+            AdpDAL = New SqlDataAdapter(objComm)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             TblDAL = DsDAL.Tables(0)
@@ -188,10 +188,10 @@ Public Class NewDal
     Public Function GetTableBySqlQuery(ByVal strSql As String) As DataTable
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
 
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             TblDAL = DsDAL.Tables(0)
@@ -209,7 +209,7 @@ Public Class NewDal
             cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             TblDAL = DsDAL.Tables(0)
@@ -227,11 +227,11 @@ Public Class NewDal
 
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             Return DsDAL
@@ -253,7 +253,7 @@ Public Class NewDal
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             Return DsDAL
@@ -271,11 +271,11 @@ Public Class NewDal
 
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, Strtable)
             Return DsDAL
@@ -298,7 +298,7 @@ Public Class NewDal
             cmdDAL.CommandText = strSql
 
             DsDAL = New DataSet
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, Strtable)
             Return DsDAL
@@ -316,7 +316,7 @@ Public Class NewDal
     Public Function ExecQuiery(ByVal strSQL As String) As Integer
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             Dim result As Integer
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -418,7 +418,7 @@ Public Class NewDal
     Public Function ExecScaler(ByVal strSQL As String) As Integer
         Dim intRet As Integer
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             Dim objRet As Object
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -461,7 +461,7 @@ Public Class NewDal
     Public Function ExecScalerString(ByVal strSQL As String) As String
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             Dim objRet As String
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -498,7 +498,7 @@ Public Class NewDal
     Public Function ExecScalarDate(ByVal strSQL As String) As String
 
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             Dim objRet As Object
             strSQL = sqlInjectionQueryCheck(strSQL)
             With cmdDAL
@@ -580,11 +580,11 @@ Public Class NewDal
     Public Function getDataTableBySP(ByVal nameOfProcedure As String, ByVal nameOfOutputTable As String) As DataSet
         Try
 
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = nameOfProcedure
             cmdDAL.CommandType = CommandType.StoredProcedure
             cmdDAL.Parameters.Clear()
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             If nameOfOutputTable.Length > 0 Then DsDAL.Tables(0).TableName = nameOfOutputTable
@@ -601,7 +601,7 @@ Public Class NewDal
     Public Function getDataTableBySP(ByVal nameOfProcedure As String, ByVal nameOfOutputTable As String, ByVal nameOfInputParameters As String(), ByVal valueOfInputParameters As Object()) As DataSet
         Try
 
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = nameOfProcedure
             cmdDAL.CommandType = CommandType.StoredProcedure
             cmdDAL.Parameters.Clear()
@@ -610,7 +610,7 @@ Public Class NewDal
                 cmdDAL.Parameters.AddWithValue(nameOfInputParameters(i), valueOfInputParameters(i))
             Next
 
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             If nameOfOutputTable.Length > 0 Then DsDAL.Tables(0).TableName = nameOfOutputTable
@@ -626,7 +626,7 @@ Public Class NewDal
 
     Public Function getDataTableBySP(ByVal nameOfProcedure As String, ByVal nameOfInputParameters As String(), ByVal valueOfInputParameters As Object(), ByVal nameOfOutputParameter As String) As Object
         Try
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = nameOfProcedure
             cmdDAL.CommandType = CommandType.StoredProcedure
             cmdDAL.Parameters.Clear()
@@ -649,7 +649,7 @@ Public Class NewDal
     Public Function ExecuteNONQuerySP(ByVal nameOfProcedure As String, ByVal nameOfInputParameters As String(), ByVal valueOfInputParameters As Object()) As Object
         Try
 
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = nameOfProcedure
             cmdDAL.CommandType = CommandType.StoredProcedure
             cmdDAL.Parameters.Clear()
@@ -670,7 +670,7 @@ Public Class NewDal
     Public Function ExecuteScalarSP(ByVal nameOfProcedure As String, ByVal nameOfInputParameters As String(), ByVal valueOfInputParameters As Object()) As Object
         Try
 
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = nameOfProcedure
             cmdDAL.CommandType = CommandType.StoredProcedure
             cmdDAL.Parameters.Clear()
@@ -809,9 +809,9 @@ Public Class NewDal
     Public Function ExecuteDataset(ByVal strSql As String) As DataSet
         Try
             strSql = sqlInjectionQueryCheck(strSql)
-            cmdDAL = CType(GetCommandObject(), SqlCommand)
+            cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
-            AdpDAL = New SqlDataAdapter(CType(cmdDAL, SqlCommand))
+            AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
             Return DsDAL
