@@ -689,11 +689,11 @@ Public Class NewDal
 
     Public Function strReplicate(ByVal str As String, ByVal intD As Integer) As String
         Dim i As Integer
-        Dim strUncommon As String = ""
+        Dim strReplicated As String = ""
         For i = 1 To intD
-            strUncommon = strUncommon & str
+            strReplicated = strReplicated & str
         Next
-        Return strUncommon
+        Return strReplicated
     End Function
 
 

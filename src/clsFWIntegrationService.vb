@@ -164,7 +164,7 @@ Public Class clsFWIntegrationService
                 xmlDocRequest.XmlResolver = Nothing
                 xmlDocRequest.LoadXml(pXML)
 
-                If IsValidMadulId(xmlDocRequest) Then
+                If IsValidModuleId(xmlDocRequest) Then
                     If CheckRequiredXMLTag(xmlDocRequest) = True Then
                         If IsValidChannel(xmlDocRequest) = True Then
                             bResult = True
@@ -219,7 +219,7 @@ Public Class clsFWIntegrationService
         End Try
     End Function
 
-    Private Function IsValidMadulId(ByVal xmlDocRequest As XmlDocument) As Boolean
+    Private Function IsValidModuleId(ByVal xmlDocRequest As XmlDocument) As Boolean
         Try
             strModuleId = ""
             If xmlDocRequest.GetElementsByTagName("ServiceId").Count > 0 Then
@@ -308,7 +308,7 @@ Public Class clsFWIntegrationService
             DataHeadBlockElement = AddXMLNode(xmlDocResponse, DataBlockElement, "DataHead")
             Dim DataDetailsBlockElement As XmlElement
             DataDetailsBlockElement = AddXMLNode(xmlDocResponse, DataBlockElement, "Data")
-            GenerateResponseHeaderBockXml(xmlDocRequest, HeaderElement, strModuleId)
+            GenerateResponseHeaderBlockXml(xmlDocRequest, HeaderElement, strModuleId)
             GenerateXMLResponseXMLDataHeadBlock(xmlDocRequest, DataHeadBlockElement, strModuleId)
 
             'Changes for asynchronous mode FW response
@@ -351,14 +351,14 @@ Public Class clsFWIntegrationService
     End Function
 
     'Add Header block in response xml
-    Private Function GenerateResponseHeaderBockXml(ByVal xmlDocRequest As XmlDocument, ByVal parentNodeHeader As XmlElement, ByVal strModuleId As String) As Boolean
+    Private Function GenerateResponseHeaderBlockXml(ByVal xmlDocRequest As XmlDocument, ByVal parentNodeHeader As XmlElement, ByVal strModuleId As String) As Boolean
         Try
 
             Dim strHeaderInnerXml As String = xmlDocRequest.DocumentElement("Header").InnerXml
             parentNodeHeader.InnerXml = strHeaderInnerXml
             Return True
         Catch ex As Exception
-            clsWriteErrorLog.WriteLogFilethrd("Error - GenerateResponseHeaderBockXml - " & strModuleId & " : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source)
+            clsWriteErrorLog.WriteLogFilethrd("Error - GenerateResponseHeaderBlockXml - " & strModuleId & " : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source)
             SetResponseStatusForInternalError()
             Throw ex
         End Try
@@ -381,7 +381,7 @@ Public Class clsFWIntegrationService
         Dim iTotalElement As Integer = 0
         Try
             Dim dsData As New DataSet()
-            Dim objhotel As New NewDal()
+            Dim objDAL As New NewDal()
 
             'Changes for asynchronous mode FW response
             If bIsAsynchronousRequest = True Then
@@ -393,29 +393,29 @@ Public Class clsFWIntegrationService
                 'Fetching data
                 Select Case strModuleId
                     Case "FAWNAVUPD"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWPLANHLD"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWPAYCONF"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWPLANTAX"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FWDIVPERUNIT"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FWWHTDIVSET"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FWWHTCOUPONSET"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWOTHERPRDVALUE"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWBANKCR"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWVALCHEQNO"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWPENSIONFEES"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                     Case "FAWDISTRATE"
-                        dsData = objhotel.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
+                        dsData = objDAL.getDataTableBySP("Usp_ProcessFundWareRequest", "tbl", New String() {"@RequestXml", "@ServiceId"}, New Object() {xmlDocRequest.InnerXml, strModuleId})
                 End Select
 
                 If dsData.Tables.Count > 0 Then
