@@ -230,7 +230,6 @@ Public Class NewDal
             cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
 
-            DsDAL = New DataSet
             AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
@@ -252,7 +251,6 @@ Public Class NewDal
             cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
-            DsDAL = New DataSet
             AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL)
@@ -274,7 +272,6 @@ Public Class NewDal
             cmdDAL = GetCommandObject()
             cmdDAL.CommandText = strSql
 
-            DsDAL = New DataSet
             AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, Strtable)
@@ -297,7 +294,6 @@ Public Class NewDal
             cmdDAL = New SqlCommand() With {.Connection = cnn}
             cmdDAL.CommandText = strSql
 
-            DsDAL = New DataSet
             AdpDAL = New SqlDataAdapter(cmdDAL)
             DsDAL = New DataSet
             AdpDAL.Fill(DsDAL, Strtable)

@@ -32,10 +32,8 @@ Public Class clsFWIntegrationService
     Public Function ProcessRequest(ByVal pXML As String) As String
         Try
             Dim ObjDBUpdate As New clsDBUpdate
-            Dim strModuleId As String
             Dim xmlDocRequest As New System.Xml.XmlDocument
             xmlDocRequest.XmlResolver = Nothing
-            strModuleId = ""
             bIsAsynchronousRequestFW = ConfigurationManager.AppSettings("IsAsynchronousFWIntegration").ToString
             strIsAsynchronousRequestFW = ConfigurationManager.AppSettings("IsAsynchronousFWIntegration").ToString
             If IsValidateRequest(pXML) = True Then
@@ -111,7 +109,6 @@ Public Class clsFWIntegrationService
             Dim ObjDBUpdate As New clsDBUpdate
             Dim xmlDocRequest As New System.Xml.XmlDocument
             xmlDocRequest.XmlResolver = Nothing
-            Dim strModuleId = ""
             bIsAsynchronousRequestFW = False
             If IsValidateRequest(strRequestXMLForOld) = True Then
                 xmlDocRequest.LoadXml(strRequestXMLForOld)
@@ -140,7 +137,6 @@ Public Class clsFWIntegrationService
         Dim strModuleId As String = ""
         Dim bcheckresultdata As Boolean = False
         Try
-            Dim xmlDocTemp As New System.Xml.XmlDocument
             If xmlDocRequest.GetElementsByTagName("ServiceId").Count > 0 Then
                 strModuleId = xmlDocRequest.GetElementsByTagName("ServiceId").Item(0).InnerText
 
@@ -200,7 +196,6 @@ Public Class clsFWIntegrationService
             Dim xmlDocRequest As New XmlDocument
             xmlDocRequest.XmlResolver = Nothing
             xmlDocRequest.LoadXml(pXML)
-            Dim HeaderNode As XmlNodeList = xmlDocRequest.GetElementsByTagName("Header")
             If xmlDocRequest.GetElementsByTagName("Header").Count > 0 And xmlDocRequest.GetElementsByTagName("Data").Count > 0 Then
                 bValidateXML = True
                 strInnerXMLRequestHeader = xmlDocRequest.DocumentElement("Header").InnerXml
@@ -420,8 +415,7 @@ Public Class clsFWIntegrationService
 
                 If dsData.Tables.Count > 0 Then
                     If dsData.Tables(0).Rows.Count <> 0 Then
-                        Dim dtData As New DataTable
-                        dtData = dsData.Tables(0)
+                        Dim dtData As DataTable = dsData.Tables(0)
                         Dim xmlDocDetails As New XmlDocument
                         xmlDocDetails.LoadXml(Convert.ToString(dtData.Rows(0).Item(0)))
                         iTotalElement = xmlDocDetails.GetElementsByTagName("DataItem").Count
@@ -586,9 +580,7 @@ Public Class clsFWIntegrationService
     End Function
     Private Function GenerateDefaultErrorXml() As XmlDocument
         Dim xmlDocTemp As New System.Xml.XmlDocument
-        Dim strXml As String
-        strXml = "Reply"
-        Dim ReplyElement As XmlElement = xmlDocTemp.CreateElement(strXml)
+        Dim ReplyElement As XmlElement = xmlDocTemp.CreateElement("Reply")
         xmlDocTemp.AppendChild(ReplyElement)
         Dim HeaderElement As XmlElement = AddXMLNode(xmlDocTemp, ReplyElement, "Header")
         If (bValidateXML = True And strInnerXMLRequestHeader.Trim.Length > 0) Then
@@ -606,7 +598,6 @@ Public Class clsFWIntegrationService
         End If
         AddXMLNode(xmlDocTemp, HeaderElement, "HostResponseCode", strHostResponseCode)
         AddXMLNode(xmlDocTemp, HeaderElement, "NumofBlocks", strNumofBlocks)
-        xmlDocResponse = Nothing
         xmlDocResponse = xmlDocTemp
         Return xmlDocResponse
     End Function
