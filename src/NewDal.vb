@@ -11,7 +11,6 @@ Public Class NewDal
     Dim TblDAL As New DataTable()
     Dim RwDAL As DataRow
     Dim DsDAL As New DataSet
-    Dim nCnn As New SqlConnection
     Dim strConnString As String = ConfigurationManager.AppSettings("DbConnectionStringMain")
 
 
@@ -95,7 +94,6 @@ Public Class NewDal
 
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        nCnn.Dispose()
         AdpDAL.Dispose()
         cmdDAL.Dispose()
         TblDAL.Dispose()
@@ -149,7 +147,6 @@ Public Class NewDal
     End Function
     Public Function GetTableBySqlQuery(ByVal strSql As String, ByVal trnTran As SqlTransaction) As DataTable
         Try
-            If nCnn.State = ConnectionState.Closed Then nCnn.ConnectionString = strConnString
             strSql = sqlInjectionQueryCheck(strSql)
             cmdDAL = New SqlCommand(strSql)
             cmdDAL.Connection = trnTran.Connection
@@ -359,10 +356,6 @@ Public Class NewDal
         Dim intRet As Integer
         Try
             cmdDAL = New SqlCommand()
-            If nCnn.State = ConnectionState.Closed Then
-                nCnn.ConnectionString = strConnString
-                nCnn.Open()
-            End If
             strSQL = sqlInjectionQueryCheck(strSQL)
 
             With cmdDAL
@@ -387,10 +380,6 @@ Public Class NewDal
         Dim intRet As Integer
         Try
             cmdDAL = New SqlCommand()
-            If nCnn.State = ConnectionState.Closed Then
-                nCnn.ConnectionString = strConnString
-                nCnn.Open()
-            End If
             strSQL = sqlInjectionQueryCheck(strSQL)
 
             With cmdDAL
